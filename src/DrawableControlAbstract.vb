@@ -13,6 +13,11 @@ Public MustInherit Class DrawableControlAbstract
     Public Property ZOrder As Integer
     Public Property Position As Point
     Public Property Size As Size
+    Public ReadOnly Property Bounds As Rectangle
+        Get
+            Return New Rectangle(Position, Size)
+        End Get
+    End Property
     Public Overridable Property ImagePath As String
     Public Overridable Property SourceImagePath As String
 

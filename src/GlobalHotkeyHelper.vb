@@ -14,6 +14,10 @@ Friend Module GlobalHotkeyHelper
     Public Const MOD_SHIFT As Integer = &H4
     Public Const MOD_WIN As Integer = &H8
 
+    ' Virtual-key codes of the hotkeys
+    Public Const VK_END As Integer = &H23
+    Public Const VK_HOME As Integer = &H24
+
     ''' <summary>
     ''' Each hotkey on one window needs a distinct id, and UnregisterHotKey must pass the same id.
     ''' </summary>

@@ -12,7 +12,7 @@ Public Class HotkeyMessageWindow
     ''' a target.
     ''' </summary>
     Public Sub New()
-        Dim cp As New CreateParams()
+        Dim cp As New CreateParams() With {.Caption = ""}
         ' Create an invisible window handle so that we get a Windows message loop to handle hotkey windows messages
         Me.CreateHandle(cp)
     End Sub

@@ -58,7 +58,7 @@ Public Class MouseEyesManager
 
     Private _profileEditor As ProfileEditorForm = Nothing
 
-    Private _infoPanelForm As InfoPanelForm = Nothing
+    Private _infoPanelForm As Form = Nothing
 
     ' Help form singleton — only one MouseEyes_Help.html window open at a time.
     ' ShowHelpForm reuses this instance; FormClosed resets it to Nothing so the

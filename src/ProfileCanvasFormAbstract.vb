@@ -144,7 +144,7 @@ Public MustInherit Class ProfileCanvasFormAbstract
 #Region "Hit-testing (topmost wins)"
 
     ' Use pixel hit-test first; fall back to rect hit-test
-    Private Function HitTopmostDrawable(formPoint As Point) As DrawableControlAbstract
+    Protected Function HitTopmostDrawable(formPoint As Point) As DrawableControlAbstract
         ' Highest ZOrder is tested first, so the topmost drawable under the point wins. A throwing
         ' pixel test falls back to the rectangle test.
         Return m_drawableControls _
@@ -160,7 +160,7 @@ Public MustInherit Class ProfileCanvasFormAbstract
     End Function
 
     ''' Convert a form-space point to the drawable's local space
-    Private Shared Function ToDrawablePoint(formPoint As Point, target As DrawableControlAbstract) As Point
+    Protected Shared Function ToDrawablePoint(formPoint As Point, target As DrawableControlAbstract) As Point
         ' Position (50,20) and form point (70,45) give local point (20,25).
         Return New Point(formPoint.X - target.Position.X, formPoint.Y - target.Position.Y)
     End Function

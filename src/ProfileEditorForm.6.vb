@@ -96,7 +96,7 @@ Partial Public Class ProfileEditorForm
         ' Highest ZOrder is tested first, so overlapping borders resolve to the topmost control.
         Return selectedControls _
         .OrderByDescending(Function(c) c.ZOrder) _
-        .FirstOrDefault(Function(c) IsPointOnRectBorder(c.Bounds, p, BORDER_THICKNESS))
+        .FirstOrDefault(Function(c) IsPointOnRectBorder(c.Bounds, p, SELECTION_BORDER_THICKNESS))
     End Function
 
     Private Sub chkShowBorders_CheckedChanged(sender As Object, e As EventArgs)

@@ -67,6 +67,11 @@ Partial Public Class ProfileEditorForm
     Friend WithEvents chkEyeBorder As CheckBox
 
     Private selectedControls As List(Of DrawableControlAbstract)
+    Friend ReadOnly Property SelectedDrawables As List(Of DrawableControlAbstract)
+        Get
+            Return selectedControls
+        End Get
+    End Property
 
     Private dragStartMousePos As Point
     ''' <summary>

@@ -28,7 +28,7 @@ Public Class ProfileInstaller
         Dim zipFilePath = Path.Combine(TempPath, "profile.zip")
         Using httpClient As New HttpClient()
             Dim data = Await httpClient.GetByteArrayAsync(downloadUrl)
-            Await File.WriteAllBytesAsync(zipFilePath, data)
+            File.WriteAllBytes(zipFilePath, data)
         End Using
 
         ' Extract the file

@@ -52,7 +52,13 @@ Public NotInheritable Class ProfileLibraryService
 
             ' Existing files are overwritten, so reinstalling a profile replaces it; the json and
             ' folder land directly under the profiles root.
-            ZipFile.ExtractToDirectory(zipFilePath, userProfilesRoot, True)
+            Using archive = ZipFile.OpenRead(zipFilePath)
+                For Each entry In archive.Entries
+                    Dim target = Path.Combine(userProfilesRoot, entry.FullName)
+                    Directory.CreateDirectory(Path.GetDirectoryName(target))
+                    If entry.Name <> "" Then entry.ExtractToFile(target, True)
+                Next
+            End Using
             ' Refresh only after extraction so the new profile is listed.
             MouseEyesManager.Instance.RefreshInstalledProfiles()
 

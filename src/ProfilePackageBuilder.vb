@@ -30,7 +30,7 @@ Public NotInheritable Class ProfilePackageBuilder
                     ' Relative to the root, so entries sit under the profile id: root\pid\a\b.png
                     ' becomes pid/a/b.png.
                     Dim relativePath As String =
-                        Path.GetRelativePath(profilesRoot, filePath).Replace("\", "/")
+                        filePath.Substring(profilesRoot.TrimEnd(Path.DirectorySeparatorChar).Length + 1).Replace("\", "/")
                     zip.CreateEntryFromFile(filePath, relativePath)
                 Next
             End If

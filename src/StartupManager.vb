@@ -22,7 +22,7 @@ Public NotInheritable Class StartupManager
     Public Shared Function CurrentExePath() As String
 
         Try
-            Dim p = Environment.ProcessPath
+            Dim p = Reflection.Assembly.GetEntryAssembly()?.Location
             If Not String.IsNullOrWhiteSpace(p) Then Return p
         Catch
         End Try
