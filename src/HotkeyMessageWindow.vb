@@ -36,6 +36,11 @@ Public Class HotkeyMessageWindow
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Me.DestroyHandle()
+        Try
+            Me.DestroyHandle()
+        Catch ex As InvalidCastException
+            ' Mono's X11 driver can only destroy a Control's window; let go of the handle instead
+            Me.ReleaseHandle()
+        End Try
     End Sub
 End Class

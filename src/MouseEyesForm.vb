@@ -158,7 +158,8 @@ Public Class MouseEyesForm
 #Region "Window behaviour"
 
     Public Sub ForceTopMost()
-        If Not MouseEyesManager.Instance.AlwaysOnTop Then Return
+        ' The open menu stays above the window.
+        If Not MouseEyesManager.Instance.AlwaysOnTop OrElse profileMenu.Visible Then Return
         TopMost = True
         BringToFront()
     End Sub
@@ -181,6 +182,8 @@ Public Class MouseEyesForm
 
     Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
         MyBase.OnMouseDown(e)
+        ' A click gives the window the keyboard, also where no window manager does it.
+        Focus()
         If e.Button <> MouseButtons.Left Then Return
 
         If (ModifierKeys And Keys.Control) = Keys.Control Then
@@ -309,7 +312,7 @@ Public Class MouseEyesForm
             If profile.IsCustom AndAlso Not profileMenu.Items.OfType(Of ToolStripSeparator)().Any() Then
                 profileMenu.Items.Add(New ToolStripSeparator())
             End If
-            Dim item As New ToolStripMenuItem(profile.Name) With {.Checked = profile.Id = CurrentProfile?.Id}
+            Dim item As New ToolStripMenuItem(profile.Name.Replace("&", "&&")) With {.Checked = profile.Id = CurrentProfile?.Id}
             AddHandler item.Click, Sub() SwitchProfile(profile)
             profileMenu.Items.Add(item)
         Next

@@ -82,7 +82,7 @@ Partial Public Class MouseFlashOverlayForm
             callingForm.Top + callingForm.Height \ 2)
         End If
 
-        Location = New Point(
+        Me.Location = New Point(
         locationValue.X - formSize.Width \ 2,
         locationValue.Y - formSize.Height \ 2)
 

@@ -22,6 +22,8 @@
 typedef int BOOL;
 
 #define WM_HOTKEY 0x312
+/* Failures set errno, which Marshal.GetLastWin32Error reads under Mono; a taken hotkey gives
+ * the Windows code. */
 #define ERROR_HOTKEY_ALREADY_REGISTERED 1409
 #define MOD_ALT 1
 #define MOD_CONTROL 2
