@@ -6,7 +6,8 @@ Imports System.Net.Http.Json
 
 Public NotInheritable Class ProfileLibraryService
 
-    Public Const API_BASE_URL As String = "https://profiles-api.example"
+    ' The profile server's address; the environment variable MOUSEEYES_PROFILE_LIBRARY_URL overrides it.
+    Public Shared API_BASE_URL As String = If(Environment.GetEnvironmentVariable("MOUSEEYES_PROFILE_LIBRARY_URL"), "https://profiles-api.example")
 
     ''' <summary>
     ''' One shared client for all calls, so connections are reused rather than opened per request.
