@@ -962,8 +962,10 @@ Public Class MouseEyesManager
                                                            _topMostRefreshTimer.Interval = CInt(result.TopMostRefreshRate)
                                                            AllowedOnTaskbar = result.AllowOnTaskbar
                                                            mouseEyesForm.ToggleBorder(result.ShowBorder)
+                                                           mouseEyesForm.ShowDots = result.ShowDots
 
                                                            ShowSplashAtStartup = result.ShowSplashAtStartup
+                                                           RunAtWindowsStartup = result.RunAtWindowsStartup
 
                                                            ' Keep the topmost refresh timer in step with the taskbar setting
                                                            If AllowedOnTaskbar Then
@@ -1248,7 +1250,9 @@ Public Class MouseEyesManager
             If Not String.IsNullOrEmpty(topicAnchor) Then
                 ' The browser is the only control added to the help form, so it is at index 0.
                 Dim wb = TryCast(_helpForm.Controls(0), WebBrowser)
-                If wb IsNot Nothing Then
+                ' A browser with no page yet (under Mono there is no engine and Url stays Nothing) is
+                ' only brought forward.
+                If wb IsNot Nothing AndAlso wb.Url IsNot Nothing Then
                     ' Any existing fragment is removed before the new anchor is appended, so
                     ' anchors do not stack.
                     wb.Navigate(wb.Url.ToString.Split("#"c)(0) & "#" & ToPandocAnchor(topicAnchor))
