@@ -181,6 +181,8 @@ Public Class MouseEyesForm
 
     Protected Overrides Sub OnMouseDown(e As MouseEventArgs)
         MyBase.OnMouseDown(e)
+        ' A click alone does not give the borderless window the keys (F1, arrows) under Mono's X11.
+        Focus()
         If e.Button <> MouseButtons.Left Then Return
 
         If (ModifierKeys And Keys.Control) = Keys.Control Then
