@@ -54,7 +54,14 @@ Public Class AboutForm
         ' Nullable, so the Yearly and Expired branches below fall back to text without a date.
         Dim expiresUtcNullable = state.ExpiresUtcSafe
 
-        Select Case state.Status
+        ' The trial and its end live in the effective state, not in the licence file's status.
+        Dim status = state.Status
+        Select Case LicenseManager.Instance.EffectiveState
+            Case LicenseEffectiveState.Trial : status = LicenseValidationStatus.TrialFull
+            Case LicenseEffectiveState.Expired : status = LicenseValidationStatus.Expired
+        End Select
+
+        Select Case status
 
             Case LicenseValidationStatus.Valid
                 If state.Payload IsNot Nothing Then
