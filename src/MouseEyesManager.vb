@@ -632,6 +632,8 @@ Public Class MouseEyesManager
                 form.MouseTimerTick(cursorPosition)
             End If
         Next
+        ' The editor is not a registered form; its FormClosed clears _profileEditor, ending its ticks.
+        If _profileEditor IsNot Nothing AndAlso _profileEditor.Visible Then _profileEditor.MouseTimerTick(cursorPosition)
     End Sub
 
     Private Sub topMostRefreshTimer_Tick(sender As Object, e As EventArgs) Handles _topMostRefreshTimer.Tick

@@ -232,6 +232,8 @@ Partial Public Class ProfileEditorForm
         Dim drawablesForToolbox() As DrawableControlAbstract = {New EyeDrawable(), New SmartGraphicDrawable()}
 
         For Each drawableTool In drawablesForToolbox
+            ' Under Mono, TextRenderer sizes a bordered, padded label too short to draw its text;
+            ' GDI+ sizing there leaves room.
             Dim toolboxLabel As New Label() With {
                 .Text = drawableTool.Description,
                 .Tag = drawableTool.GetType().Name.Replace("Drawable", ""),
@@ -239,7 +241,8 @@ Partial Public Class ProfileEditorForm
                 .BorderStyle = BorderStyle.FixedSingle,
                 .Padding = New Padding(5),
                 .Margin = New Padding(5),
-                .Cursor = System.Windows.Forms.Cursors.Hand
+                .Cursor = System.Windows.Forms.Cursors.Hand,
+                .UseCompatibleTextRendering = IsMono
             }
             Dim tooltipText As String = drawableTool.DescriptionLong
             ' A drawable without a long description gets no tooltip.
@@ -253,7 +256,7 @@ Partial Public Class ProfileEditorForm
 #End Region
 
 #Region "File Menu"
-    Private Sub mnuNew_Click(sender As Object, e As EventArgs)
+    Private Sub mnuNew_Click(sender As Object, e As EventArgs) Handles mnuNew.Click
         ' Holding Shift skips the prompt and discards unsaved changes.
         Dim shiftIsPressed As Boolean = (Control.ModifierKeys And Keys.Shift) = Keys.Shift
         If hasUnsavedChanges And Not shiftIsPressed Then
@@ -304,7 +307,7 @@ Partial Public Class ProfileEditorForm
         CaptureUndoState("") ' Store blank/new state as the initial baseline
     End Sub
 
-    Private Sub mnuLoad_Click(sender As Object, e As EventArgs)
+    Private Sub mnuLoad_Click(sender As Object, e As EventArgs) Handles mnuLoad.Click
         ' As with New, Shift skips the unsaved-changes prompt.
         Dim shiftIsPressed As Boolean = (Control.ModifierKeys And Keys.Shift) = Keys.Shift
         If hasUnsavedChanges And Not shiftIsPressed Then
@@ -538,7 +541,7 @@ Partial Public Class ProfileEditorForm
         End Try
     End Function
 
-    Private Sub mnuSave_Click(sender As Object, e As EventArgs)
+    Private Sub mnuSave_Click(sender As Object, e As EventArgs) Handles mnuSave.Click
         ' Save is refused when the canvas has no controls or any control lies wholly off the
         ' canvas. The check shows its own message.
         If Not CanSaveProfileConsideringCanvasBounds() Then Exit Sub
@@ -575,7 +578,7 @@ Partial Public Class ProfileEditorForm
         Next
     End Sub
 
-    Private Sub mnuSaveAs_Click(sender As Object, e As EventArgs)
+    Private Sub mnuSaveAs_Click(sender As Object, e As EventArgs) Handles mnuSaveAs.Click
         ' --- Always prompt for a new name, then save to user folder ---
         Dim shiftIsPressed As Boolean = (Control.ModifierKeys And Keys.Shift) = Keys.Shift
         If Not CanSaveProfileConsideringCanvasBounds() Then Exit Sub

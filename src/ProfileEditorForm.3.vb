@@ -90,7 +90,7 @@ Partial Public Class ProfileEditorForm
     End Sub
 
 
-    Private Sub btnLoadImage_Click(sender As Object, e As EventArgs)
+    Private Sub btnLoadImage_Click(sender As Object, e As EventArgs) Handles btnLoadImage.Click
         If selectedControls.Count = 0 Then
             MessageBox.Show("Please select one or more controls to apply the image.", "No Selection", MessageBoxButtons.OK, MessageBoxIcon.Information)
             Return
@@ -181,7 +181,7 @@ Partial Public Class ProfileEditorForm
     End Sub
 
 
-    Private Sub btnResetImage_Click(sender As Object, e As EventArgs)
+    Private Sub btnResetImage_Click(sender As Object, e As EventArgs) Handles btnResetImage.Click
         If selectedControls.Count = 0 Then
             MessageBox.Show("Please select one or more controls to reset their image.", "No Selection",
                         MessageBoxButtons.OK, MessageBoxIcon.Information)

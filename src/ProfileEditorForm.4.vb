@@ -234,7 +234,7 @@ Partial Public Class ProfileEditorForm
         Return newDrawables
     End Function
 
-    Private Sub btnAnchor_Click(sender As Object, e As EventArgs)
+    Private Sub btnAnchor_Click(sender As Object, e As EventArgs) Handles btnSetAnchor.Click
         ' Anchor mode starts only when every selected control is a pointer smart graphic;
         ' otherwise the click leaves anchor mode.
         If AreSelectedControlsAllPointerSmartGraphics() Then
@@ -289,7 +289,7 @@ Partial Public Class ProfileEditorForm
         anchorTargets = Nothing  ' Clear the targets list
     End Sub
 
-    Private Sub btnSelectNext_Click(sender As Object, e As EventArgs)
+    Private Sub btnSelectNext_Click(sender As Object, e As EventArgs) Handles btnSelectNext.Click
         If DrawableControls Is Nothing OrElse DrawableControls.Count = 0 Then Return
 
         ' Cycling walks controls in ascending ZOrder and continues after the highest-ranked
@@ -341,7 +341,7 @@ Partial Public Class ProfileEditorForm
         End If
     End Sub
 
-    Private Sub btnSendToBack_Click(sender As Object, e As EventArgs)
+    Private Sub btnSendToBack_Click(sender As Object, e As EventArgs) Handles btnSendToBack.Click
         If selectedControls Is Nothing OrElse selectedControls.Count = 0 Then Return
         ' Ctrl gives the one-step form: MoveSelectedControlZOrderUp swaps each selected item with
         ' the one below it.
@@ -355,7 +355,7 @@ Partial Public Class ProfileEditorForm
         MarkUnsavedChanges()
     End Sub
 
-    Private Sub btnBringToFront_Click(sender As Object, e As EventArgs)
+    Private Sub btnBringToFront_Click(sender As Object, e As EventArgs) Handles btnBringToFront.Click
         If selectedControls Is Nothing OrElse selectedControls.Count = 0 Then Return
         ' Ctrl gives the one-step form: MoveSelectedControlZOrderDown swaps each selected item
         ' with the one above it.
@@ -488,27 +488,27 @@ Partial Public Class ProfileEditorForm
         CaptureUndoState(SendBackwardText)
     End Sub
 
-    Private Sub btnBringToFront_MouseEnter(sender As Object, e As EventArgs)
+    Private Sub btnBringToFront_MouseEnter(sender As Object, e As EventArgs) Handles btnBringToFront.MouseEnter
         isHoveringBringToFront = True
         UpdateBringToFrontButtonText()
     End Sub
 
-    Private Sub btnBringToFront_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub btnBringToFront_MouseLeave(sender As Object, e As EventArgs) Handles btnBringToFront.MouseLeave
         isHoveringBringToFront = False
         btnBringToFront.Text = BringToFrontText
     End Sub
 
-    Private Sub btnSendToBack_MouseEnter(sender As Object, e As EventArgs)
+    Private Sub btnSendToBack_MouseEnter(sender As Object, e As EventArgs) Handles btnSendToBack.MouseEnter
         isHoveringSendToBack = True
         UpdateSendToBackButtonText()
     End Sub
 
-    Private Sub btnSendToBack_MouseLeave(sender As Object, e As EventArgs)
+    Private Sub btnSendToBack_MouseLeave(sender As Object, e As EventArgs) Handles btnSendToBack.MouseLeave
         isHoveringSendToBack = False
         btnSendToBack.Text = SendToBackText
     End Sub
 
-    Private Sub ProfileEditorForm_KeyDown(sender As Object, e As KeyEventArgs)
+    Private Sub ProfileEditorForm_KeyDown(sender As Object, e As KeyEventArgs) Handles Me.KeyDown
         ' Pressing Ctrl while hovering refreshes the label so it can show the one-step action
         ' before the click.
         If e.Control Then

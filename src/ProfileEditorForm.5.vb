@@ -15,7 +15,7 @@ Partial Public Class ProfileEditorForm
     ''' ProcessCmdKey sets the moving and resizing flags on every key repeat. The undo snapshot is
     ''' taken here, once, when the key is released, so a held key gives a single undo step.
     ''' </summary>
-    Private Sub ProfileEditorForm_KeyUp(sender As Object, e As KeyEventArgs)
+    Private Sub ProfileEditorForm_KeyUp(sender As Object, e As KeyEventArgs) Handles Me.KeyUp
         ' Reset the text when Ctrl is released
         If Not e.Control Then
             ' Only the button under the pointer shows the Ctrl variant, so only that one is reset.
@@ -58,7 +58,7 @@ Partial Public Class ProfileEditorForm
     End Sub
 
     ' Reset the button text when the form loses focus
-    Private Sub ProfileEditorForm_Deactivate(sender As Object, e As EventArgs)
+    Private Sub ProfileEditorForm_Deactivate(sender As Object, e As EventArgs) Handles Me.Deactivate
         btnBringToFront.Text = BringToFrontText
         btnSendToBack.Text = SendToBackText
     End Sub
@@ -491,7 +491,7 @@ Partial Public Class ProfileEditorForm
         End If
     End Sub
 
-    Private Sub trkWidthRatio_ValueChanged(sender As Object, e As EventArgs)
+    Private Sub trkWidthRatio_ValueChanged(sender As Object, e As EventArgs) Handles trkWidthRatio.ValueChanged
         If isUpdatingRatioUI Then Exit Sub
         If selectedControls.Count <> 1 OrElse Not TypeOf selectedControls(0) Is EyeDrawable Then Exit Sub
 
@@ -551,7 +551,7 @@ Partial Public Class ProfileEditorForm
         End If
     End Sub
 
-    Private Sub btnResetSquare_Click(sender As Object, e As EventArgs)
+    Private Sub btnResetSquare_Click(sender As Object, e As EventArgs) Handles btnResetSquare.Click
         Dim selectedEyes = selectedControls.OfType(Of EyeDrawable)().ToList()
         If selectedEyes.Count = 0 Then Exit Sub
 

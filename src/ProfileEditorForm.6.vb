@@ -99,19 +99,19 @@ Partial Public Class ProfileEditorForm
         .FirstOrDefault(Function(c) IsPointOnRectBorder(c.Bounds, p, SELECTION_BORDER_THICKNESS))
     End Function
 
-    Private Sub chkShowBorders_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub chkShowBorders_CheckedChanged(sender As Object, e As EventArgs) Handles chkShowBorders.CheckedChanged
         ShowBorder = chkShowBorders.Checked
         Invalidate()
         ' The title is refreshed with the saved state on every toggle.
         Me.Text = If(hasUnsavedChanges, "unsaved *", "saved")
     End Sub
 
-    Private Sub chkShowDots_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub chkShowDots_CheckedChanged(sender As Object, e As EventArgs) Handles chkShowDots.CheckedChanged
         ShowDots = chkShowDots.Checked
         Invalidate()
     End Sub
 
-    Private Sub ShowOMonitorImageChanged(sender As Object, e As EventArgs)
+    Private Sub ShowOMonitorImageChanged(sender As Object, e As EventArgs) Handles chkShowOMonitorImage.CheckedChanged
         ShowOMonitorImage = chkShowOMonitorImage.Checked
         Invalidate()
     End Sub
@@ -148,7 +148,7 @@ Partial Public Class ProfileEditorForm
     End Sub
 
 
-    Private Sub btnDelete_Click(sender As Object, e As EventArgs)
+    Private Sub btnDelete_Click(sender As Object, e As EventArgs) Handles btnDelete.Click
         'Check if more than 1 control is selected. If so, ask to make sure the user wants to delete them all. Provide shift key override of the confirmation dialog
         If selectedControls IsNot Nothing AndAlso selectedControls.Count > 1 AndAlso Not Utilities.IsShiftKeyPressed() Then
             If MessageBox.Show($"Delete {selectedControls.Count} selected controls?",
@@ -281,8 +281,8 @@ Partial Public Class ProfileEditorForm
 
     Private Sub RecomputeCanvasBounds()
         ' "/" is floating-point division in Visual Basic, e.g. DeviceDpi 144 over 96 gives 1.5 and
-        ' a 240×240 canvas.
-        Dim s As Double = DeviceDpi / DESIGN_DPI
+        ' a 240×240 canvas. Under Mono the canvas keeps its design size.
+        Dim s As Double = If(IsMono, DESIGN_DPI, WindowsDeviceDpi()) / DESIGN_DPI
 
         Dim w As Integer = CInt(160 * s)
         Dim h As Integer = CInt(160 * s)
@@ -540,7 +540,7 @@ Partial Public Class ProfileEditorForm
         Return $"C{i}"
     End Function
 
-    Private Sub mnuDelete_Click(sender As Object, e As EventArgs)
+    Private Sub mnuDelete_Click(sender As Object, e As EventArgs) Handles mnuDelete.Click
 
         If CurrentProfile Is Nothing OrElse String.IsNullOrEmpty(CurrentProfile.Name) Then
             MessageBox.Show("No profile is currently loaded.", "Delete Profile", MessageBoxButtons.OK, MessageBoxIcon.Information)
@@ -616,11 +616,11 @@ Partial Public Class ProfileEditorForm
         End If
     End Sub
 
-    Private Sub mnuClose_Click(sender As Object, e As EventArgs)
+    Private Sub mnuClose_Click(sender As Object, e As EventArgs) Handles mnuClose.Click
         Me.Close()
     End Sub
 
-    Private Sub mnuEdit_DropDownOpening(sender As Object, e As EventArgs)
+    Private Sub mnuEdit_DropDownOpening(sender As Object, e As EventArgs) Handles mnuEdit.DropDownOpening
         mnuCut.Enabled = selectedControls.Count > 0
         mnuCopy.Enabled = selectedControls.Count > 0
         ' Paste is offered whenever Unicode text is on the clipboard; the text is not checked to
@@ -631,7 +631,7 @@ Partial Public Class ProfileEditorForm
         mnuRedo.Enabled = RedoStack.Count > 0
     End Sub
 
-    Private Sub mnuCut_Click(sender As Object, e As EventArgs)
+    Private Sub mnuCut_Click(sender As Object, e As EventArgs) Handles mnuCut.Click
         If selectedControls.Count = 0 Then Return
         ' The clipboard is filled before the delete, while the selected definitions still exist in
         ' the profile.
@@ -642,7 +642,7 @@ Partial Public Class ProfileEditorForm
     End Sub
 
 
-    Private Sub mnuCopy_Click(sender As Object, e As EventArgs)
+    Private Sub mnuCopy_Click(sender As Object, e As EventArgs) Handles mnuCopy.Click
         If selectedControls.Count = 0 Then Return
         Clipboard.SetText(SerializeSelectedControlsToJson(), TextDataFormat.UnicodeText)
         UpdateButtonStates()

@@ -9,7 +9,7 @@ Partial Public Class ProfileEditorForm
 
 #Region "Clipboard"
 
-    Private Sub mnuPaste_Click(sender As Object, e As EventArgs)
+    Private Sub mnuPaste_Click(sender As Object, e As EventArgs) Handles mnuPaste.Click
         If Clipboard.ContainsText(TextDataFormat.UnicodeText) Then
             Dim sJson As String = Clipboard.GetText(TextDataFormat.UnicodeText)
             Dim pastedDefs As List(Of ControlDefinition) = Nothing
@@ -66,7 +66,7 @@ Partial Public Class ProfileEditorForm
 
 #Region "Toolstrip Editing"
 
-    Private Sub mnuSelectAll_Click(sender As Object, e As EventArgs)
+    Private Sub mnuSelectAll_Click(sender As Object, e As EventArgs) Handles mnuSelectAll.Click
         selectedControls.Clear()
 
         For Each ctrl As DrawableControlAbstract In DrawableControls
@@ -179,11 +179,11 @@ Partial Public Class ProfileEditorForm
         End If
     End Sub
 
-    Private Sub mnuUndo_Click(sender As Object, e As EventArgs)
+    Private Sub mnuUndo_Click(sender As Object, e As EventArgs) Handles mnuUndo.Click
         Undo()
     End Sub
 
-    Private Sub mnuRedo_Click(sender As Object, e As EventArgs)
+    Private Sub mnuRedo_Click(sender As Object, e As EventArgs) Handles mnuRedo.Click
         Redo()
     End Sub
 
@@ -195,7 +195,7 @@ Partial Public Class ProfileEditorForm
     ''' SelectionChangeCommitted fires only on user changes, so programmatic selection does not add
     ''' undo entries.
     ''' </summary>
-    Private Sub cmbSmartDisplayMode_SelectionChangeCommitted(sender As Object, e As EventArgs)
+    Private Sub cmbSmartDisplayMode_SelectionChangeCommitted(sender As Object, e As EventArgs) Handles cmbSmartDisplayMode.SelectionChangeCommitted
         If selectedControls.Count = 1 AndAlso TypeOf selectedControls(0) Is SmartGraphicDrawable Then
             Dim graphic As SmartGraphicDrawable = DirectCast(selectedControls(0), SmartGraphicDrawable)
             ' Combo item order must match the SmartGraphicDisplayMode values, because the index is
@@ -221,7 +221,7 @@ Partial Public Class ProfileEditorForm
         End Select
     End Sub
 
-    Private Sub chkPointerMode_CheckedChanged(sender As Object, e As EventArgs)
+    Private Sub chkPointerMode_CheckedChanged(sender As Object, e As EventArgs) Handles chkPointerMode.CheckedChanged
         ' Setting the checkbox from code while showing a selection must not be recorded as a user
         ' edit.
         If Not isProgrammaticPointerModeChange AndAlso selectedControls.Count = 1 AndAlso TypeOf selectedControls(0) Is SmartGraphicDrawable Then
@@ -265,6 +265,20 @@ Partial Public Class ProfileEditorForm
 
     End Sub
 
+    ''' <summary>
+    ''' A method that names DeviceDpi or DpiChanged fails to compile under Mono, so only these two
+    ''' name them; they run on Windows alone and are never inlined into their callers.
+    ''' </summary>
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Function WindowsDeviceDpi() As Integer
+        Return DeviceDpi
+    End Function
+
+    <Runtime.CompilerServices.MethodImpl(Runtime.CompilerServices.MethodImplOptions.NoInlining)>
+    Private Sub HandleDpiChangedOnWindows()
+        AddHandler DpiChanged, AddressOf ProfileEditorForm_DpiChanged
+    End Sub
+
     Private Sub ProfileEditorForm_DpiChanged(sender As Object, e As DpiChangedEventArgs)
         ' Recalculate canvas size for profile editor
         RecomputeCanvasBounds()
@@ -277,7 +291,7 @@ Partial Public Class ProfileEditorForm
         Me.Invalidate()
     End Sub
 
-    Private Sub chkEyeBorder_Click(sender As Object, e As EventArgs)
+    Private Sub chkEyeBorder_Click(sender As Object, e As EventArgs) Handles chkEyeBorder.Click
         If Not chkEyeBorder.Enabled Then Exit Sub
 
         ' The border setting applies to every selected eye, and any non-eye controls in the

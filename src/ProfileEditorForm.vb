@@ -165,4 +165,31 @@ Partial Public Class ProfileEditorForm
     Private Const PasteOffsetStep As Integer = 10
     Private Const PasteOffsetMax As Integer = 100
 
+    ''' <summary>
+    ''' Mono's Windows Forms has no Control.DeviceDpi and no DpiChanged event.
+    ''' </summary>
+    Private Shared ReadOnly IsMono As Boolean = Type.GetType("Mono.Runtime") IsNot Nothing
+
+    Public Sub New()
+        ' These exist before InitializeComponent, because the designer's trkWidthRatio.Value
+        ' raises ValueChanged, whose handler reads the selection.
+        selectedControls = New List(Of DrawableControlAbstract)
+        dragStartPositions = New Dictionary(Of DrawableControlAbstract, Point)
+        UndoStack = New Stack(Of String)
+        RedoStack = New Stack(Of String)
+        ' Default options keep enums as numbers, so the inspector can read the undo snapshots.
+        JsonOptions = New JsonSerializerOptions()
+        uiTips = New ToolTip()
+        DESIGN_DPI = 96
+        ShowCanvasLines = True
+        CanvasLineColor = Color.Gray
+
+        InitializeComponent()
+        DESIGN_FORM_SIZE = Size
+
+        InitializeToolbox()
+        AddAdditionalTooltips()
+        If Not IsMono Then HandleDpiChangedOnWindows()
+    End Sub
+
 End Class
