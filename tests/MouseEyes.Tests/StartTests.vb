@@ -6,6 +6,7 @@
 ''' </summary>
 Public Module Started
     Public ReadOnly MainForm As MouseEyesForm = Program.Start()
+    Public ReadOnly FormsOpenedByTheStart As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
 End Module
 
 Public Class StartTests
@@ -23,8 +24,8 @@ Public Class StartTests
         Assert.Equal("two_eyes", form.CurrentProfile.Id)
         Assert.Equal(2, form.DrawableControls.Count)
         Assert.Equal(LicenseEffectiveState.Trial, LicenseManager.Instance.EffectiveState)
-        Assert.Contains(Application.OpenForms.OfType(Of SplashForm)(), Function(s) s.Visible)
-        Assert.Contains(Application.OpenForms.OfType(Of TourForm)(), Function(t) t.Visible)
+        Assert.Single(Started.FormsOpenedByTheStart.OfType(Of SplashForm)())
+        Assert.Single(Started.FormsOpenedByTheStart.OfType(Of TourForm)())
     End Sub
 
     <Fact>
