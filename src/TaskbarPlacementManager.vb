@@ -3,16 +3,16 @@ Imports System.Text
 
 Public NotInheritable Class TaskbarPlacementManager
 
-    Private Delegate Function EnumWindowsProc(ByVal hWnd As IntPtr, ByVal lParam As IntPtr) As Boolean
+    Friend Delegate Function EnumWindowsProc(ByVal hWnd As IntPtr, ByVal lParam As IntPtr) As Boolean
     <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
-    Private Shared Function EnumWindows(ByVal lpEnumFunc As EnumWindowsProc, ByVal lParam As IntPtr) As Boolean
+    Friend Shared Function EnumWindows(ByVal lpEnumFunc As EnumWindowsProc, ByVal lParam As IntPtr) As Boolean
     End Function
     <StructLayout(LayoutKind.Sequential)> _
-    Private Structure RECT
+    Friend Structure RECT
         Public Left, Top, Right, Bottom As Integer
     End Structure
     <DllImport("user32.dll", SetLastError:=True)> _
-    Private Shared Function GetWindowRect(ByVal hWnd As IntPtr, ByRef lpRect As RECT) As Boolean
+    Friend Shared Function GetWindowRect(ByVal hWnd As IntPtr, ByRef lpRect As RECT) As Boolean
     End Function
     <DllImport("user32.dll", CharSet:=CharSet.Auto, SetLastError:=True)> _
     Private Shared Function GetClassName(ByVal hWnd As IntPtr, ByVal lpClassName As StringBuilder, ByVal nMaxCount As Integer) As Integer

@@ -307,6 +307,24 @@ BOOL IsWindowVisible(Window hWnd)
     return a.map_state == IsViewable;
 }
 
+/* Minimised: WM_STATE (set by a window manager) says IconicState. */
+BOOL IsIconic(Window hWnd)
+{
+    Atom wm_state, type;
+    int format, iconic = 0;
+    unsigned long count, after;
+    unsigned char *data = NULL;
+    if (!init()) return 0;
+    wm_state = XInternAtom(dpy, "WM_STATE", False);
+    trap_begin();
+    if (XGetWindowProperty(dpy, hWnd, wm_state, 0, 1, False, wm_state, &type, &format, &count,
+                           &after, &data) == Success && data && format == 32 && count == 1)
+        iconic = *(unsigned long *)data == IconicState;
+    trap_end();
+    if (data) XFree(data);
+    return iconic;
+}
+
 /* The title as a malloc'd UTF-8 string (_NET_WM_NAME, else WM_NAME), or NULL. */
 static char *window_title(Window w)
 {
