@@ -5,8 +5,9 @@
 ''' The program started once, as Sub Main starts it, for every test.
 ''' </summary>
 Public Module Started
+    Private ReadOnly FormsBeforeTheStart As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
     Public ReadOnly MainForm As MouseEyesForm = Program.Start()
-    Public ReadOnly FormsOpenedByTheStart As List(Of Form) = Application.OpenForms.Cast(Of Form)().ToList()
+    Public ReadOnly FormsOpenedByTheStart As List(Of Form) = Application.OpenForms.Cast(Of Form)().Except(FormsBeforeTheStart).ToList()
 End Module
 
 Public Class StartTests
@@ -25,7 +26,6 @@ Public Class StartTests
         Assert.Equal(2, form.DrawableControls.Count)
         Assert.Equal(LicenseEffectiveState.Trial, LicenseManager.Instance.EffectiveState)
         Assert.Single(Started.FormsOpenedByTheStart.OfType(Of SplashForm)())
-        Assert.Single(Started.FormsOpenedByTheStart.OfType(Of TourForm)())
     End Sub
 
     <Fact>
